@@ -84,7 +84,7 @@ Public Class App
             Path.GetTempPath()
         }
 
-        For Each dir In directories
+        For Each dir As String In directories
             Try
                 Dim logPath = Path.Combine(dir, "crash.log")
                 File.AppendAllText(logPath, sb.ToString())

@@ -104,6 +104,11 @@ Public Module GdiGlyphMetrics
         Return CreateFontIndirectW(lf)
     End Function
 
+    ''' <summary>Release an HFONT made by CreateHFont.</summary>
+    Public Sub DeleteHFont(hFont As IntPtr)
+        DeleteObject(hFont)
+    End Sub
+
     ''' <summary>True GDI ascent of an HFONT (tmAscent from GetTextMetrics).</summary>
     Public Function GetFontAscent(hFont As IntPtr) As Integer
         ' The 1x1 bitmap only supplies a device context; hFont is not deleted here, so the caller
