@@ -35,7 +35,7 @@ Partial Public Class MainWindow
         Dim oldBBW As Integer = gm.BBW
         Dim oldBBH As Integer = gm.BBH
         ' Three pixels of margin on every side give the weight adjustment room to grow ink outward
-        ' without clipping; the weight slider spans -3..3.
+        ' without clipping; ApplyWeightAdjust makes at most three passes.
         Dim paddedW As Integer = oldBBW + 6
         Dim paddedH As Integer = oldBBH + 6
         Dim bitmap(0 To paddedH - 1, 0 To paddedW - 1) As Boolean
