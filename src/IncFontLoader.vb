@@ -238,9 +238,10 @@ Public Module IncFontLoader
 
     Public Function GuessFontNameFromFileName(path As String) As String
         Dim fileNameLocal As String = IO.Path.GetFileNameWithoutExtension(path)
-        ' The name match is lazy but anchored before the style, so "F1_BDF_8x16_My_Font_Bold"
-        ' gives "My_Font". Any other file name is returned whole.
-        Dim match As Match = Regex.Match(fileNameLocal, "^F\d+_(?:SND|BDF)_\d+x\d+_(.+?)_(Regular|Bold|Italic|BoldItalic)$")
+        ' SND names carry the cell as WxH and BDF names the pixel height as Npx. The name match is
+        ' lazy but anchored before the style, so "F1_BDF_21px_My_Font_Bold" gives "My_Font". Any
+        ' other file name is returned whole.
+        Dim match As Match = Regex.Match(fileNameLocal, "^F\d+_(?:SND_\d+x\d+|BDF_\d+px)_(.+?)_(Regular|Bold|Italic|BoldItalic)$")
         If match.Success Then
             Return match.Groups(1).Value
         End If
