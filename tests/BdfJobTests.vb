@@ -1,17 +1,7 @@
-Imports System.Drawing
-Imports System.IO
-Imports Xunit
-
 ''' <summary>
 ''' J4, J5 and J10 for BDF with the GDI+ engine, the one that runs off Windows.
 ''' </summary>
 Public Class BdfJobTests
-
-    Private Shared Function TempFolder() As String
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "pff-tests-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        Return folder
-    End Function
 
     <Fact>
     Public Sub MeasuredGlyphsArePackedAndLoadBackUnchanged()
@@ -37,10 +27,8 @@ Public Class BdfJobTests
         Dim offsets = text.Substring(text.IndexOf("Dim BitmapOffset0")).Split({vbCrLf & vbCrLf}, StringSplitOptions.None)(0)
         Assert.Equal(metrics.Count + 1, offsets.Split("$"c).Length - 1)
 
-        Dim filePath As String = Path.Combine(TempFolder(),
-                                              BdfIncPacker.BuildFileName(0, 8, 21, "DejaVu Sans", FontStyle.Regular))
-        File.WriteAllText(filePath, text)
-        Dim loaded As LoadedFont = IncFontLoader.LoadIncFile(filePath)
+        Dim fileName As String = BdfIncPacker.BuildFileName(0, 8, 21, "DejaVu Sans", FontStyle.Regular)
+        Dim loaded As LoadedFont = IncFontLoader.LoadIncFile(WriteToTempFolder(fileName, text))
 
         Assert.Equal("BDF", loaded.Format)
         Assert.Equal(0, loaded.Slot)

@@ -1,6 +1,3 @@
-Imports System.Drawing
-Imports Xunit
-
 ''' <summary>
 ''' The GlyphRenderer rules that J3 and J4 rest on.
 ''' </summary>

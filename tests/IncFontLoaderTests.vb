@@ -1,19 +1,11 @@
-Imports System.IO
-Imports Xunit
-
 ''' <summary>
 ''' J10: files that the Edit &amp; Save tab must refuse, each with its own reason.
 ''' </summary>
 Public Class IncFontLoaderTests
 
     Private Shared Function LoadError(text As String) As String
-        Dim filePath As String = Path.Combine(Path.GetTempPath(), "pff-tests-" & Guid.NewGuid().ToString("N") & ".inc")
-        File.WriteAllText(filePath, text)
-        Try
-            Return Assert.ThrowsAny(Of Exception)(Function() IncFontLoader.LoadIncFile(filePath)).Message
-        Finally
-            File.Delete(filePath)
-        End Try
+        Dim filePath As String = WriteToTempFolder("broken.inc", text)
+        Return Assert.ThrowsAny(Of Exception)(Function() IncFontLoader.LoadIncFile(filePath)).Message
     End Function
 
     <Fact>

@@ -1,20 +1,8 @@
-Imports System.Drawing
-Imports System.IO
-Imports Xunit
-
 ''' <summary>
 ''' J3, J5 and J10 for SND: render as RenderJobGlyphs does, pack and write as GenerateFilesForJob
 ''' does, and load back as the Edit &amp; Save tab does.
 ''' </summary>
 Public Class SndJobTests
-
-    Private Shared Function WriteToTempFolder(fileName As String, content As String) As String
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "pff-tests-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        Dim filePath As String = Path.Combine(folder, fileName)
-        File.WriteAllText(filePath, content)
-        Return filePath
-    End Function
 
     Private Shared Sub AssertSameInk(expected As Boolean(,), actual As Boolean(,))
         Assert.Equal(expected.GetLength(0), actual.GetLength(0))
