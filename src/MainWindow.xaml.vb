@@ -917,8 +917,8 @@ Partial Public Class MainWindow
     ''' The SND canvas doesn't depend on screen size, so for SND only the viewport is re-rendered.
     ''' </summary>
     Private Sub TftSize_TextChanged(sender As Object, e As TextChangedEventArgs)
-        If _uiReady AndAlso _tftMode Then
-            ' BDF text wraps at the screen width, so its canvas has to be rebuilt
+        If _uiReady Then
+            ' BDF text wraps at the screen width, so its canvas has to be rebuilt, in grid view too
             Dim err As String = Nothing
             Dim job = ValidateRangeAndGetJob(err)
             If job IsNot Nothing AndAlso job.Format = "BDF" Then
@@ -932,8 +932,10 @@ Partial Public Class MainWindow
                 Catch
                 End Try
             End If
-            RenderTftViewport()
-            FitZoomToWindow()
+            If _tftMode Then
+                RenderTftViewport()
+                FitZoomToWindow()
+            End If
         End If
     End Sub
 
