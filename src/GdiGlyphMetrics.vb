@@ -232,9 +232,10 @@ Public Module GdiGlyphMetrics
             res.BBW = srcMaxX - srcMinX + 1
             res.BBH = srcMaxY - srcMinY + 1
             res.OffsetX = srcMinX - originX
-            ' Baseline row (originY + sAscent) minus the lowest ink row, e.g. 16 + 13 - 31 = -2
-            ' for two rows below the baseline.
-            res.OffsetY = originY + sAscent - srcMaxY
+            ' The baseline lies above row originY + sAscent, so a glyph sitting on it ends on the
+            ' row before, e.g. 16 + 13 - 1 - 28 = 0, and 16 + 13 - 1 - 31 = -3 for three rows
+            ' below the baseline.
+            res.OffsetY = originY + sAscent - 1 - srcMaxY
 
             Dim rowDotsCount As Integer = CInt(Math.Ceiling(res.BBW / 8.0))
 
