@@ -299,7 +299,8 @@ Partial Public Class MainWindow
                 Dim newFileName As String = SetJobFileName(newJob)
                 Dim fileNames As String() = {newFileName, Path.ChangeExtension(newFileName, ".png")}
                 For Each outputName In fileNames
-                    Dim outputPath As String = Path.Combine(Me.txtOutputFolder.Text, outputName)
+                    ' A relative folder is resolved against the application folder, as EnsureOutputFolder does.
+                    Dim outputPath As String = Path.Combine(AppContext.BaseDirectory, Me.txtOutputFolder.Text, outputName)
                     ' Add returns False for a name already in the set, which catches repeats
                     ' within this set as well as queued names.
                     If Not seenFileNames.Add(outputName) OrElse File.Exists(outputPath) OrElse Directory.Exists(outputPath) Then
@@ -381,7 +382,14 @@ Partial Public Class MainWindow
         _debounceTimer.Stop()
         Cursor = Cursors.Wait
         Try
-            EnsureOutputFolder()
+            Try
+                EnsureOutputFolder()
+            Catch ex As Exception
+                AppendLog($"--- Output folder failed: {ex.Message} ---")
+                GlassMessageDialog.ShowMessage(Me, "Couldn't create the output folder: " & ex.Message, "Run Batch",
+                                               MessageBoxButton.OK, MessageBoxImage.Error)
+                Return
+            End Try
             Dim succeeded As Integer = 0
             Dim failed As Integer = 0
 
