@@ -247,7 +247,10 @@ Partial Public Class MainWindow
         ' again below.
         lstFonts.ItemsSource = list
 
-        lstSetFonts.ItemsSource = _fontFamilyMap.Keys.OrderBy(Function(n) n).ToList()
+        ' The set list ignores the filter, so it is replaced only when the family names change and
+        ' a filter keystroke keeps the fonts selected there.
+        Dim setList As List(Of String) = _fontFamilyMap.Keys.OrderBy(Function(n) n).ToList()
+        If lstSetFonts.ItemsSource Is Nothing OrElse Not setList.SequenceEqual(lstSetFonts.ItemsSource.Cast(Of String)()) Then lstSetFonts.ItemsSource = setList
 
         ' Selecting raises lstFonts_SelectionChanged, which schedules the redraw. With no match
         ' the list stays unselected, and validation then reports "Select a font first."
