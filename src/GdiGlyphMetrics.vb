@@ -175,9 +175,14 @@ Public Module GdiGlyphMetrics
                     Using b As New SolidBrush(Color.Black)
                         g.DrawString(str, f, b, originX, originY, StringFormat.GenericTypographic)
                     End Using
-                    Dim sz As SizeF = g.MeasureString(str, f, Integer.MaxValue, StringFormat.GenericTypographic)
-                    ' The typographic width is rounded to the nearest pixel and never negative.
-                    res.AdvanceX = Math.Max(0, CInt(sz.Width))
+                    ' A lone space is all trailing space, which the typographic format leaves out of
+                    ' the measure unless MeasureTrailingSpaces is set.
+                    Using measureFormat As StringFormat = CType(StringFormat.GenericTypographic.Clone(), StringFormat)
+                        measureFormat.FormatFlags = measureFormat.FormatFlags Or StringFormatFlags.MeasureTrailingSpaces
+                        Dim sz As SizeF = g.MeasureString(str, f, Integer.MaxValue, measureFormat)
+                        ' The typographic width is rounded to the nearest pixel and never negative.
+                        res.AdvanceX = Math.Max(0, CInt(sz.Width))
+                    End Using
                 End Using
             End Using
 
