@@ -20,12 +20,12 @@ Public Module GlyphRenderer
     Public Function ComputeAutoCenterScale(family As FontFamily, style As FontStyle, effH As Integer, threshold As Integer) As Double
         ' Canvas is 3x the oversampled cell in each direction, so glyph overhang stays on-canvas.
         ' Example: effH 16 gives a 384x384 canvas and a 128 px font.
-        Dim precH As Integer = Math.Max(1, effH) * OVERSAMPLE * CANVAS_MULT
-        Dim precW As Integer = precH
+        Dim canvasH As Integer = Math.Max(1, effH) * OVERSAMPLE * CANVAS_MULT
+        Dim canvasW As Integer = canvasH
         Dim fontSize As Single = Math.Max(1, effH) * OVERSAMPLE
 
         Dim refGlyphs As String() = {"H", "M", "8", "A"}
-        Using bmp As New Bitmap(precW, precH, PixelFormat.Format32bppArgb)
+        Using bmp As New Bitmap(canvasW, canvasH, PixelFormat.Format32bppArgb)
             For Each ch As String In refGlyphs
                 Dim ink As Rectangle
                 Using g As Graphics = Graphics.FromImage(bmp)
@@ -34,8 +34,8 @@ Public Module GlyphRenderer
                     g.SmoothingMode = SmoothingMode.HighQuality
                     Using f As New Font(family, fontSize, style, GraphicsUnit.Pixel)
                         Dim ms As SizeF = g.MeasureString(ch, f)
-                        Dim ox As Single = (precW - ms.Width) / 2
-                        Dim oy As Single = (precH - ms.Height) / 2
+                        Dim ox As Single = (canvasW - ms.Width) / 2
+                        Dim oy As Single = (canvasH - ms.Height) / 2
                         Using br As New SolidBrush(Color.Black)
                             g.DrawString(ch, f, br, ox, oy)
                         End Using
@@ -47,7 +47,7 @@ Public Module GlyphRenderer
                 If ink.Height > 0 Then
                     ' The ink height is in oversampled pixels. Example: effH 16 and ink height 96
                     ' give 0.1667, which maps a 96 px capital to 16 target rows.
-                    Return CDbl(effH) / CDbl(ink.Height)
+                    Return effH / ink.Height
                 End If
             Next
         End Using
@@ -85,23 +85,23 @@ Public Module GlyphRenderer
 
         ' -- Step 2: render glyph on a generously oversampled canvas --------
         Dim s As String = Char.ConvertFromUtf32(codepoint)
-        Dim os As Integer = glyphW * OVERSAMPLE
-        Dim ostH As Integer = glyphH * OVERSAMPLE
-        Dim precH As Integer = ostH * CANVAS_MULT
-        Dim precW As Integer = os * CANVAS_MULT
+        Dim oversampledW As Integer = glyphW * OVERSAMPLE
+        Dim oversampledH As Integer = glyphH * OVERSAMPLE
+        Dim canvasH As Integer = oversampledH * CANVAS_MULT
+        Dim canvasW As Integer = oversampledW * CANVAS_MULT
         ' The pixel font size equals the oversampled glyph height, so the em box spans the middle
         ' third of the canvas.
-        Dim fontSize As Single = CSng(ostH)
+        Dim fontSize As Single = oversampledH
 
-        Using bmp As New Bitmap(precW, precH, PixelFormat.Format32bppArgb)
+        Using bmp As New Bitmap(canvasW, canvasH, PixelFormat.Format32bppArgb)
             Using g As Graphics = Graphics.FromImage(bmp)
                 g.Clear(Color.White)
                 g.TextRenderingHint = TextRenderingHint.AntiAliasGridFit
                 g.SmoothingMode = SmoothingMode.HighQuality
                 Using f As New Font(family, fontSize, style, GraphicsUnit.Pixel)
                     Dim ms As SizeF = g.MeasureString(s, f)
-                    Dim drawX As Single = (precW - ms.Width) / 2
-                    Dim drawY As Single = (precH - ms.Height) / 2
+                    Dim drawX As Single = (canvasW - ms.Width) / 2
+                    Dim drawY As Single = (canvasH - ms.Height) / 2
                     Using br As New SolidBrush(Color.Black)
                         g.DrawString(s, f, br, drawX, drawY)
                     End Using
@@ -126,8 +126,7 @@ Public Module GlyphRenderer
                         gc.DrawImage(bmp, New Rectangle(0, 0, bbox.Width, bbox.Height),
                                      bbox, GraphicsUnit.Pixel)
                     End Using
-                    Dim fitScale As Double = Math.Min(CDbl(glyphW) / CDbl(bbox.Width),
-                                                      CDbl(glyphH) / CDbl(bbox.Height))
+                    Dim fitScale As Double = Math.Min(glyphW / bbox.Width, glyphH / bbox.Height)
                     ' autoCenterScale of 0 or less stretches every glyph to fill its area. A
                     ' positive value gives all glyphs one common scale, and fitScale still caps it
                     ' so wide or tall glyphs are never clipped.
@@ -156,10 +155,8 @@ Public Module GlyphRenderer
             Else
                 ' Takes the centred glyph-sized region of the canvas and scales it
                 ' down into the glyph area.
-                Dim bboxPrepW As Integer = glyphW * OVERSAMPLE
-                Dim bboxPrepH As Integer = glyphH * OVERSAMPLE
-                Dim cropX As Integer = Math.Max(0, (precW - bboxPrepW) \ 2)
-                Dim cropY As Integer = Math.Max(0, (precH - bboxPrepH) \ 2)
+                Dim cropX As Integer = Math.Max(0, (canvasW - oversampledW) \ 2)
+                Dim cropY As Integer = Math.Max(0, (canvasH - oversampledH) \ 2)
 
                 Using final As New Bitmap(targetW, targetH)
                     Using gf As Graphics = Graphics.FromImage(final)
@@ -167,7 +164,7 @@ Public Module GlyphRenderer
                         gf.InterpolationMode = InterpolationMode.HighQualityBicubic
                         gf.DrawImage(bmp,
                                      New Rectangle(glyphOffX, glyphOffY, glyphW, glyphH),
-                                     New Rectangle(cropX, cropY, bboxPrepW, bboxPrepH),
+                                     New Rectangle(cropX, cropY, oversampledW, oversampledH),
                                      GraphicsUnit.Pixel)
                     End Using
                     FillInkGrid(final, threshold, rg.Ink)
