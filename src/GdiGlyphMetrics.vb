@@ -189,7 +189,7 @@ Public Module GdiGlyphMetrics
             ' Lock bits for direct pixel access (faster than GetPixel loops)
             Dim srcData As BitmapData = bmp.LockBits(
                 New Rectangle(0, 0, extent, extent),
-                ImageLockMode.[ReadOnly], PixelFormat.Format32bppArgb)
+                ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
 
             Dim srcMinX As Integer = extent
             Dim srcMaxX As Integer = -1
@@ -203,7 +203,7 @@ Public Module GdiGlyphMetrics
                 Dim stride As Integer = srcData.Stride
                 Dim scan(stride * extent - 1) As Byte
                 ' Copies the locked buffer once; rows are addressed by stride, not width * 4.
-                System.Runtime.InteropServices.Marshal.Copy(srcData.Scan0, scan, 0, scan.Length)
+                Marshal.Copy(srcData.Scan0, scan, 0, scan.Length)
                 For y As Integer = 0 To extent - 1
                     Dim row As Integer = y * stride
                     For x As Integer = 0 To extent - 1
@@ -242,12 +242,12 @@ Public Module GdiGlyphMetrics
             ' below the baseline.
             res.OffsetY = originY + sAscent - 1 - srcMaxY
 
-            Dim rowDotsCount As Integer = CInt(Math.Ceiling(res.BBW / 8.0))
+            Dim bytesPerRow As Integer = CInt(Math.Ceiling(res.BBW / 8.0))
 
             ' Crop to the ink bounding box, packed 1bpp MSB-first
             For j As Integer = srcMinY To srcMaxY
                 ' BBW is at least 1 here, so each row has at least one byte.
-                Dim row(Math.Max(0, rowDotsCount - 1)) As Byte
+                Dim row(Math.Max(0, bytesPerRow - 1)) As Byte
                 For i As Integer = srcMinX To srcMaxX
                     If ink(j, i) Then
                         Dim idx As Integer = (i - srcMinX) \ 8
@@ -266,11 +266,11 @@ Public Module GdiGlyphMetrics
     ''' <summary>
     ''' Rasterize a glyph as GDI text renders it and return 1bpp MSB-first rows.
     ''' </summary>
-    Public Function MeasureGlyph(hFont As IntPtr, codepoint As Integer, Optional useOldEngine As Boolean = False) As GdiGlyphResult
+    Public Function MeasureGlyph(hFont As IntPtr, codepoint As Integer, Optional useGrayBitmap As Boolean = False) As GdiGlyphResult
         Dim mat As New MAT2()
         ' Identity transform: value 1 with fract 0 is 1.0 in each diagonal cell.
         mat.eM11 = New FIXED() With {.value = 1} : mat.eM22 = New FIXED() With {.value = 1}
-        Dim fmt As UInteger = If(useOldEngine, GGO_GRAY8_BITMAP, GGO_BITMAP)
+        Dim fmt As UInteger = If(useGrayBitmap, GGO_GRAY8_BITMAP, GGO_BITMAP)
 
         Using bmp As New Bitmap(1, 1), g As Graphics = Graphics.FromImage(bmp)
             Dim hdc As IntPtr = g.GetHdc()
@@ -282,7 +282,7 @@ Public Module GdiGlyphMetrics
                 Dim needed As UInteger = GetGlyphOutlineW(hdc, CUInt(codepoint), fmt, gm, 0, Nothing, mat)
                 Dim res As New GdiGlyphResult() With {
                     .BBW = Math.Max(1, CInt(gm.gmBlackBoxX)), .BBH = Math.Max(1, CInt(gm.gmBlackBoxY)),
-                    .AdvanceX = CInt(gm.gmCellIncX), .RowBytesTopDown = New List(Of Byte())()}
+                    .AdvanceX = gm.gmCellIncX, .RowBytesTopDown = New List(Of Byte())()}
                 res.OffsetX = gm.gmptGlyphOrigin.X
                 ' gmptGlyphOrigin.Y is the top of the black box above the baseline, so subtracting
                 ' the height gives its bottom, e.g. 10 - 14 = -4.
@@ -303,13 +303,13 @@ Public Module GdiGlyphMetrics
                 Dim buf(CInt(needed) - 1) As Byte
                 GetGlyphOutlineW(hdc, CUInt(codepoint), fmt, gm, needed, buf, mat)
 
-                If useOldEngine Then
+                If useGrayBitmap Then
                     ' Gray rows are padded to a multiple of 4 bytes, e.g. BBW 10 reads 12 bytes
                     ' per row.
-                    Dim oldStride As Integer = CInt(Math.Ceiling(res.BBW / 4.0)) * 4
+                    Dim grayStride As Integer = CInt(Math.Ceiling(res.BBW / 4.0)) * 4
                     For r As Integer = 0 To res.BBH - 1
                         Dim row(Math.Max(0, rowStride - 1)) As Byte
-                        Dim srcRow As Integer = r * oldStride
+                        Dim srcRow As Integer = r * grayStride
                         For c As Integer = 0 To res.BBW - 1
                             Dim idx As Integer = srcRow + c
                             ' Reads beyond the buffer count as level 0.
@@ -322,10 +322,10 @@ Public Module GdiGlyphMetrics
                 Else
                     ' Monochrome rows are padded to whole 32-bit words, e.g. BBW 10 gives 4 source
                     ' bytes, of which 2 are kept.
-                    Dim newStride As Integer = CInt(Math.Ceiling(res.BBW / 32.0)) * 4
+                    Dim monoStride As Integer = CInt(Math.Ceiling(res.BBW / 32.0)) * 4
                     For r As Integer = 0 To res.BBH - 1
                         Dim row(Math.Max(0, rowStride - 1)) As Byte
-                        Dim srcRow As Integer = r * newStride
+                        Dim srcRow As Integer = r * monoStride
                         For b As Integer = 0 To rowStride - 1
                             If srcRow + b < buf.Length Then row(b) = buf(srcRow + b)
                         Next
