@@ -31,17 +31,17 @@ Public Module IncFontLoader
         Dim slot As Integer = Integer.Parse(mPix.Groups(1).Value)
         Dim width As Integer = Integer.Parse(mPix.Groups(2).Value)
 
-        Dim mSpace As Match = Regex.Match(text, "Symbol\s+FontSndSpace" & CStr(slot) & "\s*=\s*(\d+)")
+        Dim mSpace As Match = Regex.Match(text, "Symbol\s+FontSndSpace" & slot & "\s*=\s*(\d+)")
         If Not mSpace.Success Then Throw New Exception("SND file is missing its Symbol FontSndSpace<N> line.")
         Dim height As Integer = Integer.Parse(mSpace.Groups(1).Value)
 
-        Dim mStart As Match = Regex.Match(text, "Symbol\s+FontSndOffset" & CStr(slot) & "\s*=\s*(-?\d+)")
+        Dim mStart As Match = Regex.Match(text, "Symbol\s+FontSndOffset" & slot & "\s*=\s*(-?\d+)")
         ' If the offset line is absent, the first glyph is taken as codepoint 32.
         Dim startCp As Integer = If(mStart.Success, Integer.Parse(mStart.Groups(1).Value), 32)
 
         ' Every hex byte from the first TableFont<N> to the end of the file counts as pixel data,
         ' so nothing else with 0xNN values may follow the table.
-        Dim tableIdx As Integer = text.IndexOf("TableFont" & CStr(slot))
+        Dim tableIdx As Integer = text.IndexOf("TableFont" & slot)
         If tableIdx < 0 Then Throw New Exception("SND file is missing its TableFont<N> pixel data.")
         Dim remainder As String = text.Substring(tableIdx)
 
@@ -121,17 +121,17 @@ Public Module IncFontLoader
 
         ' ReadInt returns 0 when a line is missing, so absent bounding-box sizes load as 0 instead
         ' of failing.
-        Dim width As Integer = ReadInt(text, "Symbol\s+BoundingBoxWidth" & CStr(slot) & "\s*=\s*(-?\d+)")
-        Dim height As Integer = ReadInt(text, "Symbol\s+BoundingBoxHeight" & CStr(slot) & "\s*=\s*(-?\d+)")
+        Dim width As Integer = ReadInt(text, "Symbol\s+BoundingBoxWidth" & slot & "\s*=\s*(-?\d+)")
+        Dim height As Integer = ReadInt(text, "Symbol\s+BoundingBoxHeight" & slot & "\s*=\s*(-?\d+)")
 
-        Dim bitmapOffsets As List(Of Integer) = ReadFlash16Array(text, "BitmapOffset" & CStr(slot))
-        Dim bitmap As List(Of Byte) = ReadFlash8Array(text, "Bitmap" & CStr(slot))
-        Dim dwX As List(Of SByte) = ReadFlash8SignedArray(text, "DwidthOffsetX" & CStr(slot))
-        Dim dwY As List(Of SByte) = ReadFlash8SignedArray(text, "DwidthOffsetY" & CStr(slot))
-        Dim bbw As List(Of Byte) = ReadFlash8Array(text, "BbX" & CStr(slot))
-        Dim bbh As List(Of Byte) = ReadFlash8Array(text, "BbY" & CStr(slot))
-        Dim bbx As List(Of SByte) = ReadFlash8SignedArray(text, "BBOffsetX" & CStr(slot))
-        Dim bby As List(Of SByte) = ReadFlash8SignedArray(text, "BBOffsetY" & CStr(slot))
+        Dim bitmapOffsets As List(Of Integer) = ReadFlash16Array(text, "BitmapOffset" & slot)
+        Dim bitmap As List(Of Byte) = ReadFlash8Array(text, "Bitmap" & slot)
+        Dim dwX As List(Of SByte) = ReadFlash8SignedArray(text, "DwidthOffsetX" & slot)
+        Dim dwY As List(Of SByte) = ReadFlash8SignedArray(text, "DwidthOffsetY" & slot)
+        Dim bbw As List(Of Byte) = ReadFlash8Array(text, "BbX" & slot)
+        Dim bbh As List(Of Byte) = ReadFlash8Array(text, "BbY" & slot)
+        Dim bbx As List(Of SByte) = ReadFlash8SignedArray(text, "BBOffsetX" & slot)
+        Dim bby As List(Of SByte) = ReadFlash8SignedArray(text, "BBOffsetY" & slot)
 
         ' The glyph count comes from BbX, and every other per-glyph array must match it.
         Dim glyphCount As Integer = bbw.Count
@@ -167,7 +167,7 @@ Public Module IncFontLoader
             ' For example, BBW 5 and BBH 7 need 1 byte per row, so the span must be 7 bytes.
             Dim expectedLen As Integer = ((metrics.BBW + 7) \ 8) * metrics.BBH
             If s < 0 OrElse e < s OrElse e > bitmap.Count OrElse spanLen <> expectedLen Then
-                Throw New Exception("BDF bitmap span for glyph " & CStr(gi) & " does not match its dimensions.")
+                Throw New Exception("BDF bitmap span for glyph " & gi & " does not match its dimensions.")
             End If
             Dim gBytes(spanLen - 1) As Byte
             For k As Integer = 0 To spanLen - 1
@@ -237,15 +237,15 @@ Public Module IncFontLoader
     End Function
 
     Public Function GuessFontNameFromFileName(path As String) As String
-        Dim fileNameLocal As String = IO.Path.GetFileNameWithoutExtension(path)
+        Dim fileName As String = IO.Path.GetFileNameWithoutExtension(path)
         ' SND names carry the cell as WxH and BDF names the pixel height as Npx. The name match is
         ' lazy but anchored before the style, so "F1_BDF_21px_My_Font_Bold" gives "My_Font". Any
         ' other file name is returned whole.
-        Dim match As Match = Regex.Match(fileNameLocal, "^F\d+_(?:SND_\d+x\d+|BDF_\d+px)_(.+?)_(Regular|Bold|Italic|BoldItalic)$")
+        Dim match As Match = Regex.Match(fileName, "^F\d+_(?:SND_\d+x\d+|BDF_\d+px)_(.+?)_(Regular|Bold|Italic|BoldItalic)$")
         If match.Success Then
             Return match.Groups(1).Value
         End If
-        Return fileNameLocal
+        Return fileName
     End Function
 
     Private Function SafeChar(cp As Integer) As String

@@ -42,8 +42,7 @@ Public Module SndPacker
             ' readable.
             If width <= 48 Then
                 ' Narrow glyphs: write all bytes on one line
-                Dim thisLast As Boolean = isLast
-                EmitLine(sb, bytes, 0, bytes.Length, thisLast, comment)
+                EmitLine(sb, bytes, 0, bytes.Length, isLast, comment)
             Else
                 ' Wide glyphs: each font row on its own line
                 Dim gH As Integer = rg.Height
