@@ -291,12 +291,12 @@ Partial Public Class MainWindow
             Dim seenFileNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
             ' Names already queued are reserved first, both the .inc and its .png.
             For Each queuedJob In _batch
-                Dim usedFileName As String = SetJobFileName(queuedJob)
+                Dim usedFileName As String = JobFileName(queuedJob)
                 seenFileNames.Add(usedFileName)
                 seenFileNames.Add(Path.ChangeExtension(usedFileName, ".png"))
             Next
             For Each newJob In newJobs
-                Dim newFileName As String = SetJobFileName(newJob)
+                Dim newFileName As String = JobFileName(newJob)
                 Dim fileNames As String() = {newFileName, Path.ChangeExtension(newFileName, ".png")}
                 For Each outputName In fileNames
                     ' A relative folder is resolved against the application folder, as EnsureOutputFolder does.
@@ -307,7 +307,7 @@ Partial Public Class MainWindow
                         GlassMessageDialog.ShowMessage(Me,
                         $"Output filename collision: {outputName}{Environment.NewLine}{Environment.NewLine}" &
                         "This name is already queued, repeated in this set, or exists in the output folder. " &
-                        "No jobs from this set were added. Adjust the selection, slots or output folder and " & "try again.",
+                        "No jobs from this set were added. Adjust the selection, slots or output folder and try again.",
                                                        "Filename collision", MessageBoxButton.OK, MessageBoxImage.Warning)
                         ' All or nothing: returning here adds none of the new jobs.
                         Return
@@ -327,7 +327,7 @@ Partial Public Class MainWindow
                   "(repeating as needed). Press Run Batch to generate. ===")
     End Sub
 
-    Private Function SetJobFileName(ByVal job As BatchJob) As String
+    Private Function JobFileName(ByVal job As BatchJob) As String
         ' The .inc file name a job will be written to
         Dim fileName As String
         If job.Format = "BDF" Then

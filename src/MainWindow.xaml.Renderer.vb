@@ -91,18 +91,18 @@ Partial Public Class MainWindow
         result.OffsetY = gm.OffsetY + oldBBH - 1 + 3 - newBot ' keep the ink at the same height relative to the baseline
 
         ' Repacked MSB first with Ceiling(BBW / 8) bytes per row; BBW 9 gives 2 bytes.
-        Dim rowBytesNew As Integer = CInt(Math.Ceiling(result.BBW / 8))
+        Dim bytesPerRow As Integer = CInt(Math.Ceiling(result.BBW / 8))
         For py = newTop To newBot
-            Dim rowBytes(Math.Max(0, rowBytesNew - 1)) As Byte
-            For px = 0 To rowBytesNew - 1
+            Dim rowBytes(Math.Max(0, bytesPerRow - 1)) As Byte
+            For byteIdx = 0 To bytesPerRow - 1
                 Dim byteVal As Byte = &H0
                 For bit = 0 To 7
-                    Dim k As Integer = newLeft + px * 8 + bit
+                    Dim k As Integer = newLeft + byteIdx * 8 + bit
                     If k <= newRight AndAlso bitmap(py, k) Then
                         byteVal = byteVal Or CByte(1 << (7 - bit))
                     End If
                 Next
-                rowBytes(px) = byteVal
+                rowBytes(byteIdx) = byteVal
             Next
             result.RowBytesTopDown.Add(rowBytes)
         Next
@@ -285,7 +285,7 @@ Partial Public Class MainWindow
         Dim bytesPerRow As Integer = CInt(Math.Ceiling(inkWidth / 8.0))
         ' Bytes are stored row by row, Ceiling(inkWidth / 8) per row: a 9x9 glyph takes 18 bytes.
         Dim bytes(0 To Math.Max(0, bytesPerRow * inkHeight - 1)) As Byte
-        Dim rowIndex As Integer = 0
+        Dim byteIndex As Integer = 0
         For y = topRow To bottomRow
             For xByte = 0 To bytesPerRow - 1
                 Dim value As Byte = 0
@@ -293,8 +293,8 @@ Partial Public Class MainWindow
                     Dim sourceX As Integer = leftCol + xByte * 8 + bit
                     If sourceX <= rightCol AndAlso grid(y, sourceX) Then value = value Or CByte(1 << (7 - bit))
                 Next
-                bytes(rowIndex) = value
-                rowIndex += 1
+                bytes(byteIndex) = value
+                byteIndex += 1
             Next
         Next
         metric.Bytes = bytes
